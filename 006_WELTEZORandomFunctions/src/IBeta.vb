@@ -48,7 +48,7 @@ Public Class IBeta : Inherits GenRandom : Implements IRandom
     ''' <summary>
     ''' Values outside the open interval (0, 1) are answered here without calling BetaAcumulada.
     ''' </summary>
-    Public Function Distribucion(ByVal x As Double) As Double
+    Public Function Distribucion(ByVal x As Double) As Double Implements IRandom.Distribucion
         If x <= 0 Then Return 0
         If x >= 1 Then Return 1
         Return BetaAcumulada(mvarA, mvarB, x)
@@ -73,7 +73,7 @@ Public Class IBeta : Inherits GenRandom : Implements IRandom
     End Property
 
     Public Function DistribucionInversa(ByVal prob As Double) As Double Implements IRandom.DistribucionInversa
-        Return DistribucionInversaGeneral(Me, prob)
+        Return VariableAleatoria.DistribucionInversaGeneral(Me, prob)
     End Function
 
     Public ReadOnly Property Xmax() As Double Implements IRandom.Xmax

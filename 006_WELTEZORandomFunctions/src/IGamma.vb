@@ -75,7 +75,7 @@ Public Class IGamma : Inherits GenRandom : Implements IRandom
         GetNewGammaFromMoments = New IGamma(a, r, 0, Double.PositiveInfinity)
     End Function
 
-    Public Function Distribucion(ByVal x As Double) As Double
+    Public Function Distribucion(ByVal x As Double) As Double Implements IRandom.Distribucion
         Dim acum As Double
         Dim Result As Double
         Dim Ac As Double
@@ -94,7 +94,7 @@ Public Class IGamma : Inherits GenRandom : Implements IRandom
     End Function
 
     Public Function DistribucionInversa(ByVal prob As Double) As Double Implements IRandom.DistribucionInversa
-        Return DistribucionInversaGeneral(Me, prob)
+        Return VariableAleatoria.DistribucionInversaGeneral(Me, prob)
     End Function
 
     Public ReadOnly Property MiNombre() As String Implements IRandom.MiNombre

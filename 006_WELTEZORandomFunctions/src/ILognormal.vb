@@ -90,7 +90,7 @@ Public Class ILognormal : Inherits GenRandom : Implements IRandom
         End Get
     End Property
 
-    Public Function Distribucion(ByVal x As Double) As Double
+    Public Function Distribucion(ByVal x As Double) As Double Implements IRandom.Distribucion
         If x <= mvarXmin Then Return 0
         If x >= mvarXmax Then Return 1
 

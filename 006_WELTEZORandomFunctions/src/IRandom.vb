@@ -15,3 +15,10 @@ Public Interface IRandomParticular
     Function DistribucionInversa(ByVal prob As Double) As Double
     ReadOnly Property MiNombre() As String
 End Interface
+''' <summary>
+''' A distribution as VariableAleatoria uses it: the general and the particular members together.
+''' </summary>
+<CLSCompliant(True)> _
+Public Interface IRandom
+    Inherits IRandomGeneral, IRandomParticular
+End Interface
