@@ -685,7 +685,7 @@ Imports Crisis.Math.LinAlg
         Dim clipper As New ClipperLib.Clipper()
 
         clipper.AddPolygon(p1, ClipperLib.PolyType.ptSubject)
-        clipper.AddPolygon(p2, ClipperLib.PolyType.ptSubject)
+        clipper.AddPolygon(p2, ClipperLib.PolyType.ptClip)
 
         Dim solution As New List(Of List(Of ClipperLib.IntPoint))
         Dim res As Boolean = clipper.Execute(ClipperLib.ClipType.ctUnion, solution,
