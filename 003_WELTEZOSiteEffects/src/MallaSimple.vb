@@ -17,7 +17,7 @@ Public Class MallaSimple
     ''' The .ft table holds one amplification curve for the whole grid, and the grid only
     ''' decides whether a point is inside it.
     ''' </summary>
-    Private mvarTs As ModGRN
+    Private mvarTs As New ModGRN(TipoVariable.Float_4)
     Private mvarArchivoBase As String
     Private mvarPeriodos() As Double, mvarAmpli() As Double
 
