@@ -35,13 +35,31 @@ Partial Public Class Poligono
                 If i = 1 And j = n Then Continue For
                 Dim a = mvarVertice(i), b = mvarVertice(If(i = n, 1, i + 1))
                 Dim c = mvarVertice(j), d = mvarVertice(If(j = n, 1, j + 1))
-                If Lado(a, b, c) * Lado(a, b, d) <= 0 And Lado(c, d, a) * Lado(c, d, b) <= 0 Then
+                If SeTocan(a, b, c, d) Then
                     msg = "Edges " & i & " and " & j & " cross"
                     Return True
                 End If
             Next
         Next
         Return False
+    End Function
+
+    ''' <summary>
+    ''' True when segments ab and cd cross or touch.
+    ''' </summary>
+    Private Shared Function SeTocan(ByVal a As PointType, ByVal b As PointType, ByVal c As PointType, ByVal d As PointType) As Boolean
+        Dim d1 = Lado(c, d, a), d2 = Lado(c, d, b), d3 = Lado(a, b, c), d4 = Lado(a, b, d)
+        If d1 * d2 < 0 And d3 * d4 < 0 Then Return True
+        Return (d1 = 0 AndAlso EnCaja(c, d, a)) Or (d2 = 0 AndAlso EnCaja(c, d, b)) Or
+               (d3 = 0 AndAlso EnCaja(a, b, c)) Or (d4 = 0 AndAlso EnCaja(a, b, d))
+    End Function
+
+    ''' <summary>
+    ''' True when p lies in the box spanned by segment ab.
+    ''' </summary>
+    Private Shared Function EnCaja(ByVal a As PointType, ByVal b As PointType, ByVal p As PointType) As Boolean
+        Return System.Math.Min(a.x, b.x) <= p.x And p.x <= System.Math.Max(a.x, b.x) And
+               System.Math.Min(a.y, b.y) <= p.y And p.y <= System.Math.Max(a.y, b.y)
     End Function
 
     Private Shared Function Lado(ByVal a As PointType, ByVal b As PointType, ByVal c As PointType) As Integer
