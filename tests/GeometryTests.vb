@@ -110,6 +110,10 @@ Public Class GeometryTests
         Assert.Equal(1, TotalArea(inter), 6)
         Dim uni = Poligono.Union(a, b, msg)
         Assert.Equal(7, TotalArea(uni), 6)
+        Dim box = BoundingBox.Null
+        Assert.False(box.Intersects(a.Bounds))
+        box.JoinWith(b.Bounds)
+        Assert.Equal({1.0, 3.0, 2.0, 2.0}, {box.Xmin, box.Xmax, box.Ancho, box.Alto})
         Dim flat = Poly(0, 0, 2, 0), flat2 = Poly(1, 0, 3, 0)
         Assert.Empty(Poligono.Intersection(flat, flat2, msg))
         Assert.Contains("colinear in Y", msg)
