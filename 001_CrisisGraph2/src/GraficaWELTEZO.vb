@@ -3,16 +3,15 @@ Imports WELTEZO.FileTypes
 Imports System.Drawing
 
 ''' <summary>
-''' A map drawing: the region zoom (north up) drawn on a Width × Height bitmap.
+''' A map drawing: the region zoom (north up) drawn on a Width × Height bitmap. The font is
+''' taken for labels; no drawing here writes any.
 ''' </summary>
 Public Class GraficaWELTEZO
     Private mvarZoom As BoundingBox
     Private mvarBM As Bitmap
-    Private mvarFont As Font
 
     Public Sub New(ByVal zoom As BoundingBox, ByVal width As Integer, ByVal height As Integer, ByVal background As Color, ByVal font As Font)
         mvarZoom = zoom
-        mvarFont = font
         mvarBM = New Bitmap(width, height)
         Using g = Graphics.FromImage(mvarBM)
             g.Clear(background)

@@ -15,8 +15,8 @@ Public Class Shape
                 For Each f In reader.Fields
                     mvarCampos.Add(f.Name)
                 Next
+                mvarFeatures = reader.ToArray()
             End Using
-            mvarFeatures = Shapefile.ReadAllFeatures(baseName & ".shp")
             Return True
         Catch ex As Exception
             Return False

@@ -11,17 +11,15 @@ Namespace Attenuation
         Private mvarPrimero As Double = 1
         Private mvarUltimo As Double = 1
         Private mvarFactor As Double = 1
-        Private mvarUnidades As String = ""
 
         ''' <summary>
         ''' Sets the range of levels. factor multiplies every level (1 leaves them as given);
-        ''' unidades names their units.
+        ''' unidades only names their units and takes no part in the levels.
         ''' </summary>
         Public Sub Llena(ByVal primero As Double, ByVal ultimo As Double, ByVal factor As Double, ByVal unidades As String)
             mvarPrimero = primero
             mvarUltimo = ultimo
             mvarFactor = factor
-            mvarUnidades = unidades
         End Sub
 
         Public Shared Sub SetNA(ByVal n As Integer)

@@ -14,6 +14,10 @@ Namespace RAS41
         Private mvarFlow As String = ""
         Private mvarGeometry As New HECRASGeometry
         ''' <summary>
+        ''' Number of profiles of the flow file, read when the project is opened.
+        ''' </summary>
+        Private mvarNumProfiles As Integer
+        ''' <summary>
         ''' Results of the last run by (river, reach, profile): for each node, water surface
         ''' elevation, maximum depth and mean velocity.
         ''' </summary>
@@ -29,6 +33,7 @@ Namespace RAS41
             mvarGeom = Archivo(baseName, Campo(plan, "Geom File"))
             mvarFlow = Archivo(baseName, Campo(plan, "Flow File"))
             mvarGeometry = If(mvarGeom = "", New HECRASGeometry, New HECRASGeometry(mvarGeom))
+            mvarNumProfiles = If(mvarFlow = "", 0, CInt(Val(Campo(Campos(mvarFlow), "Number of Profiles"))))
             mvarResults.Clear()
         End Sub
 
@@ -93,8 +98,7 @@ Namespace RAS41
 
         Public ReadOnly Property SteadyFlow_nProfile() As Integer
             Get
-                If mvarFlow = "" Then Return 0
-                Return CInt(Val(Campo(Campos(mvarFlow), "Number of Profiles")))
+                Return mvarNumProfiles
             End Get
         End Property
 
@@ -137,12 +141,19 @@ Namespace RAS41
                     Dim rio = mvarGeometry.Rivers(r - 1)
                     For re = 1 To rio.Reaches.Count
                         Dim tramo = rio.Reaches(re - 1)
+                        ' Flows of each node: those of the last location at or upstream of it.
                         Dim q() As Double = flujos.Where(Function(f) f.Key.StartsWith(rio.Name & "," & tramo.Name & ",")).Select(Function(f) f.Value).DefaultIfEmpty(flujos.Values.First()).First()
+                        Dim qNodo(tramo.Nodes.Count - 1)() As Double
+                        For i = 0 To tramo.Nodes.Count - 1
+                            Dim lugar = rio.Name & "," & tramo.Name & "," & tramo.Nodes(i).RS
+                            If flujos.ContainsKey(lugar) Then q = flujos(lugar)
+                            qNodo(i) = q
+                        Next
                         For p = 1 To np
                             Dim res(tramo.Nodes.Count, 2) As Double
                             For i = 1 To tramo.Nodes.Count
                                 Dim nodo = tramo.Nodes(i - 1)
-                                If flujos.ContainsKey(rio.Name & "," & tramo.Name & "," & nodo.RS) Then q = flujos(rio.Name & "," & tramo.Name & "," & nodo.RS)
+                                q = qNodo(i - 1)
                                 Dim est = nodo.Stations, z = nodo.Elevations
                                 Dim zmin As Double = z.Min()
                                 Dim d As Double = (q(p - 1) / (est.Last() - est.First())) ^ 0.6
