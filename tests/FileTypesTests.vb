@@ -97,7 +97,9 @@ Public Class FileTypesTests
         For k = 0 To 1
             Dim at As New AttributesTable()
             at.Add(field, k + 1)
-            feats.Add(New Feature(gf.CreatePolygon(squares(k)), at))
+            ' The second square has a hole 24..26 x 6..8.
+            Dim hole = gf.CreateLinearRing({New Coordinate(24, 6), New Coordinate(26, 6), New Coordinate(26, 8), New Coordinate(24, 8), New Coordinate(24, 6)})
+            feats.Add(New Feature(gf.CreatePolygon(gf.CreateLinearRing(squares(k)), If(k = 1, {hole}, Nothing)), at))
         Next
         NetTopologySuite.IO.Esri.Shapefile.WriteAllFeatures(feats, baseName & ".shp")
     End Sub
@@ -116,6 +118,7 @@ Public Class FileTypesTests
         Assert.Equal(1, CInt(reg.SacaAtributoPreferido(New PointType(5, 5))))
         Assert.Equal(2, CInt(reg.SacaAtributoPreferido(New PointType(25, 5))))
         Assert.Null(reg.SacaAtributoPreferido(New PointType(15, 5)))
+        Assert.Null(reg.SacaAtributoPreferido(New PointType(25, 7)))
         claseRegion.CreaDeShape(sh, 1, "ID_RUG", errores)
         Assert.Single(errores)
         Assert.False(New Shape().OpenRead(baseName & "missing"))

@@ -90,6 +90,10 @@ Public Class GraphTests
             Assert.True(found)
         End Using
         Directory.Delete(dir, True)
+        ' An empty prefix names the tiles by their quadkey alone, still inside the folder.
+        Assert.Equal("", Graficas.GeneraMosaicoBing(grid, ColorStructure.DefaultStructure(), dir, "", 3))
+        Assert.Equal({"0.png", "02.png", "023.png"}, Directory.GetFiles(dir).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f.Length).ToArray())
+        Directory.Delete(dir, True)
         Assert.Equal("Directory cannot be empty", Graficas.GeneraMosaicoBing(grid, ColorStructure.DefaultStructure(), "", "x"))
     End Sub
 

@@ -63,10 +63,12 @@ Public Class HecRasTests
         ' Zone 14's central meridian is -99; 2,100,000 m north is about 19 degrees.
         Assert.InRange(b.Xmin, -99.002, -99.0)
         Assert.InRange(b.Xmax, -99.0, -98.998)
-        Assert.InRange(b.Ymin, 18.9, 19.1)
+        ' Latitudes of (499900 E, 2100000 N) in zone 14 North and South, WGS84, from the standard
+        ' inverse Transverse Mercator series (footpoint latitude, then the D^2, D^4, D^6 terms).
+        Assert.Equal(18.99252174, b.Ymin, 0.000001)
         Assert.True(b.Ymax > b.Ymin)
         Dim south = Initialized("South").Limites(True)
-        Assert.True(south.Ymin < -60)
+        Assert.Equal(-71.20266322, south.Ymin, 0.000001)
         Dim gh = Initialized().ScenarioGridHeader
         Assert.Equal({21.0, 31.0, 499900.0, 2100300.0}, {gh.Nx, gh.Ny, gh.Xlo, gh.Yhi})
     End Sub
@@ -116,7 +118,10 @@ Public Class HecRasTests
         Assert.Equal({"T10", "T100", "T0"}, {ame.ScenarioName(1), ame.ScenarioName(2), ame.ScenarioName(3)})
         Assert.Equal(0.01, ame.Frequency(2))
         Dim d1 = ame.GetIntensidad(1, 1, 1, centre), d2 = ame.GetIntensidad(2, 1, 1, centre)
-        Assert.True(d1 > 0.3 And d2 > d1)
+        ' Every section is 200 m wide with its bed at 98 m, so for Q = 100 the depth at the centre is
+        ' D = (100 / 200)^0.6 = 0.659754.
+        Assert.Equal(0.659754, d1, 0.00001)
+        Assert.True(d2 > d1)
         Assert.Equal(0.3 * d1, ame.GetIntensidad(1, 1, 2, centre), 4)
         Assert.Equal(0, ame.GetIntensidad(1, 1, 1, bank))
         Assert.Equal(0, ame.GetIntensidad(3, 1, 1, centre))
@@ -128,7 +133,9 @@ Public Class HecRasTests
         Assert.True(ame.OpenRead(file2))
         Assert.Equal(2, ame.NumIntensities)
         Assert.Equal(d1, ame.GetIntensidad(1, 1, 1, centre), 5)
-        Assert.True(ame.GetIntensidad(1, 2, 1, centre) > 0)
+        ' The banks rise 2 m over 50 m, so the wet area is two triangles of 50 × D² / (2 × 2):
+        ' A = 25 D² = 10.8819 m² and V = Q / A = 100 / 10.8819 = 9.18958 m/s.
+        Assert.Equal(9.18958, ame.GetIntensidad(1, 2, 1, centre), 0.0001)
         Assert.Equal(0, ame.GetIntensidad(1, 2, 1, bank))
         ame.Close()
     End Sub

@@ -106,7 +106,7 @@ Public Module Graficas
         Dim numMosaicosWithBitMaps As Long = 0
         Dim numTilesMatrizAbj As Long = 0
         ' No separator is added between the prefix and the quadkey.
-        Dim dirZoom As String = Path.Combine(DirectorioGeneral, namePrefix.Trim)
+        Dim dirZoom As String = DirectorioGeneral & Path.DirectorySeparatorChar & namePrefix.Trim
         For zoom = 1 To zoomMax
 
             'N será el numero de mosaicos en cada eje

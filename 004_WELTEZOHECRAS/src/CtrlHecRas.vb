@@ -1242,7 +1242,7 @@ Public Class CtrlHecRas
        ' deltalambda is in radians and is converted to degrees before the central meridian is
        ' added.
        bb.lambda = bb.deltalambda * (180 / PI) + Lambda0
-       bb.fi_final = bb.fi + (1 + (Datum.e2 ^ 2) * Cos(bb.fi) - 3 / 2 * (Datum.e2 ^ 2) * Sin(bb.fi) _
+       bb.fi_final = bb.fi + (1 + (Datum.e2 ^ 2) * Cos(bb.fi) ^ 2 - 3 / 2 * (Datum.e2 ^ 2) * Sin(bb.fi) _
        * Cos(bb.fi) * (bb.tau - bb.fi)) * (bb.tau - bb.fi)
        Dim resultado(1) As Double
        resultado(0) = bb.lambda

@@ -5,11 +5,12 @@ Imports NetTopologySuite.Geometries
 ''' </summary>
 Public Class claseRegion
     Private mvarPoligonos As New List(Of Poligono)
+    Private mvarHuecos As New List(Of Poligono())
     Private mvarAtributos As New List(Of Object)
 
     ''' <summary>
-    ''' The polygons of sh (the outer ring of each part) with the value of field as attribute.
-    ''' At most maxRegiones regions are taken; the rest are reported in errores.
+    ''' The polygons of sh (each part's outer ring with its holes) with the value of field as
+    ''' attribute. At most maxRegiones regions are taken; the rest are reported in errores.
     ''' </summary>
     Public Shared Function CreaDeShape(ByVal sh As Shape, ByVal maxRegiones As Integer, ByVal field As String, ByRef errores As ArrayList) As claseRegion
         Dim r As New claseRegion
@@ -22,24 +23,30 @@ Public Class claseRegion
                     errores.Add("More than " & maxRegiones & " regions in the shape; the rest are left out")
                     Return r
                 End If
-                Dim p As New Poligono(0)
-                Dim c = pg.ExteriorRing.Coordinates
-                For m = 0 To c.Length - 2
-                    p.AddVertex(New PointType(c(m).X, c(m).Y, 0))
-                Next
-                r.mvarPoligonos.Add(p)
+                r.mvarPoligonos.Add(Anillo(pg.ExteriorRing))
+                r.mvarHuecos.Add(pg.InteriorRings.Select(AddressOf Anillo).ToArray())
                 r.mvarAtributos.Add(valor)
             Next
         Next
         Return r
     End Function
 
+    Private Shared Function Anillo(ByVal ring As LineString) As Poligono
+        Dim p As New Poligono(0)
+        Dim c = ring.Coordinates
+        For m = 0 To c.Length - 2
+            p.AddVertex(New PointType(c(m).X, c(m).Y, 0))
+        Next
+        Return p
+    End Function
+
     ''' <summary>
-    ''' The attribute of the first region (in file order) that holds p; Nothing outside all.
+    ''' The attribute of the first region (in file order) that holds p outside its holes;
+    ''' Nothing outside all.
     ''' </summary>
     Public Function SacaAtributoPreferido(ByVal p As PointType) As Object
         For k = 0 To mvarPoligonos.Count - 1
-            If mvarPoligonos(k).InsidePol(p) Then Return mvarAtributos(k)
+            If mvarPoligonos(k).InsidePol(p) AndAlso Not mvarHuecos(k).Any(Function(h) h.InsidePol(p)) Then Return mvarAtributos(k)
         Next
         Return Nothing
     End Function

@@ -159,7 +159,13 @@ Namespace RAS41
                                 Dim d As Double = (q(p - 1) / (est.Last() - est.First())) ^ 0.6
                                 Dim area As Double = 0
                                 For k = 1 To est.Length - 1
-                                    area += (est(k) - est(k - 1)) * (Math.Max(zmin + d - z(k - 1), 0) + Math.Max(zmin + d - z(k), 0)) / 2
+                                    Dim h0 As Double = zmin + d - z(k - 1), h1 As Double = zmin + d - z(k)
+                                    ' A segment with one end dry adds only its wet triangle.
+                                    If h0 >= 0 And h1 >= 0 Then
+                                        area += (est(k) - est(k - 1)) * (h0 + h1) / 2
+                                    ElseIf h0 > 0 Or h1 > 0 Then
+                                        area += (est(k) - est(k - 1)) * Math.Max(h0, h1) ^ 2 / (2 * Math.Abs(h0 - h1))
+                                    End If
                                 Next
                                 res(i, 0) = zmin + d
                                 res(i, 1) = d
