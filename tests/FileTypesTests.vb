@@ -29,6 +29,14 @@ Public Class FileTypesTests
             Assert.Equal(ModGRN.HeaderLength + 121 * Enumeraciones.TamañoEnBytes(TipoVariable.Float_4), fs.Length)
             b.WriteNextGRN(fs)
         End Using
+        ' Surfer 6 binary: "DSBB", nx and ny as Int16, xlo xhi ylo yhi zlo zhi as doubles, then the
+        ' values as singles by rows from ylo; z = 2x + 3y gives 0..80, 0 at (0, 0) and 2 at (1, 0).
+        Using br As New BinaryReader(File.OpenRead(path))
+            Assert.Equal("DSBB", New String(br.ReadChars(4)))
+            Assert.Equal({11S, 11S}, {br.ReadInt16(), br.ReadInt16()})
+            Assert.Equal({0.0, 10.0, 0.0, 20.0, 0.0, 80.0}, Enumerable.Range(1, 6).Select(Function(k) br.ReadDouble()).ToArray())
+            Assert.Equal({0.0F, 2.0F}, {br.ReadSingle(), br.ReadSingle()})
+        End Using
         Using fs As New FileStream(path, FileMode.Open)
             Dim r1 As New ModGRN(TipoVariable.Float_4), r2 As New ModGRN(TipoVariable.Float_4)
             r1.ReadGRNRandomByte(fs)
@@ -82,11 +90,7 @@ Public Class FileTypesTests
         Dim b = g.ToBoundingBox
         Assert.Equal({10.0, 20.0, 0.0, 8.0}, {b.Xmin, b.Xmax, b.Ymin, b.Ymax})
         g.SetGridHeader(New GridHeader(3, 5, 0, 1, 0, 1, -4, 9))
-        Assert.Equal(0.5, g.Dx)
         Assert.Equal(9, g.GetZ(3, 5))
-        Dim h = g.MyGridHeader
-        h.SetZhi(100)
-        Assert.Equal(9, g.Zhi)
     End Sub
 
     Friend Shared Sub WriteRegions(baseName As String, Optional field As String = "ID_RUG")

@@ -44,12 +44,18 @@ Public Class GraphTests
         Graficas.LimGraf(lo, hi, n, dx)
         Assert.Equal({0.0, 40.0, 10.0}, {lo, hi, dx})
         Assert.Equal(5, n)
+        ' |-1.5| is the larger: e = Int(log10 1.5 - 0.3) = -1, so -1.5..1.2 in steps of 0.1 gives 28
+        ' ticks; doubling the step: 0.2 gives 15 (hi 1.3), 0.4 gives 8 (hi -1.5 + 7 x 0.4 = 1.3).
         lo = -1.5 : hi = 1.2
         Graficas.LimGraf(lo, hi, n, dx)
-        Assert.True(lo <= -1.5 And hi >= 1.2 And n >= 5 And n <= 11)
+        Assert.Equal({-1.5, 1.3, 0.4}, {lo, hi, dx}.Select(Function(v) Math.Round(v, 6)).ToArray())
+        Assert.Equal(8, n)
+        ' e = Int(log10 5 - 0.3) = 0: equal bounds spread to 4.5..5.5 with step 1 (2 ticks); halving
+        ' the step: 0.5 gives 3, 0.25 gives 5.
         lo = 5 : hi = 5
         Graficas.LimGraf(lo, hi, n, dx)
-        Assert.True(lo < 5 And hi > 5)
+        Assert.Equal({4.5, 5.5, 0.25}, {lo, hi, dx})
+        Assert.Equal(5, n)
     End Sub
 
     Private Shared mvarAvance As Double

@@ -110,8 +110,14 @@ Public Class HazardGridTests
                 Assert.True(maps(2).GetZ(i, j) > maps(1).GetZ(i, j))
             Next
         Next
-        ' Scenario 1 alone (rate 0.1 at its median) sets the 10-year map near the median.
-        Assert.InRange(maps(1).GetZ(1, 1), 0.1, 0.3)
+        ' Rate(z) = 0.1·P1 + 0.01·P2 + 0.001·P3, Pk = 1 - Φ(ln(z / median k) / 0.5), at the levels
+        ' z = 0.01·10^(4(k - 1)/19), k = 1..20; ln z is interpolated against ln rate at 1/T.
+        ' Node (1, 1) = (-99, 19), medians 0.2, 1.4, 1: levels 5 and 6 (0.069519, 0.112884) have
+        ' rates 0.109272 and 0.098367, so the 10-year depth is 0.104632.
+        Assert.Equal(0.104632, maps(1).GetZ(1, 1), 0.00001)
+        ' Node (2, 2) = (-98.75, 19.25), medians 0.7, 2.4, 1: levels 11 and 12 (1.274275, 2.069138)
+        ' have rates 0.020831 and 0.007749, so the 100-year depth is 1.825958.
+        Assert.Equal(1.825958, maps(2).GetZ(2, 2), 0.00001)
         Assert.Null(ame.ComputeHazardMaps(malla, 1, {0}, 20, 0, 10, Nothing))
     End Sub
 

@@ -24,7 +24,8 @@ Public Class RandomFunctionsTests
         Dim tr As New ILognormal(1, 1, 0, 1)
         Assert.Equal(1, tr.Distribucion(1), 6)
         Assert.Equal(0.5, tr.Distribucion(Math.Exp(-0.6745)), 3)
-        Assert.InRange(tr.Media, 0.0, 1.0)
+        ' Below the median: E[X | X < 1] = e^0.5 · Φ(-1) / Φ(0) = 1.648721 · 0.158655 / 0.5.
+        Assert.Equal(0.523157, tr.Media, 5)
         Assert.Throws(Of InvalidCastException)(Function() New ILognormal(1, 1, 3, 3))
     End Sub
 
@@ -57,8 +58,11 @@ Public Class RandomFunctionsTests
         Assert.Equal(Math.Sqrt(1 / 7), s.DesviacionEstandar, 4)
         Dim tr As New IStudent3(0, 1, 5, 0)
         Assert.Equal(0, tr.Distribucion(0), 6)
-        Assert.True(tr.Media > 0)
-        Assert.Equal(0.5, tr.Distribucion(tr.DistribucionInversa(0.5)), 3)
+        ' Density Γ(K) / (√π Γ(K - 0.5)) (1 + z²)^-K kept above 0: mean Γ(4) / (√π Γ(4.5)) =
+        ' 6 / (1.772454 · 11.631728) = 0.291026; median where the untruncated F is 0.75, that is
+        ' z = t(0.75; 9 degrees) / 3 = 0.702722 / 3 = 0.234241.
+        Assert.Equal(0.291026, tr.Media, 5)
+        Assert.Equal(0.234241, tr.DistribucionInversa(0.5), 3)
         Assert.Throws(Of InvalidCastException)(Function() New IStudent3(0, 1, 5, 1, 1))
     End Sub
 
@@ -133,9 +137,11 @@ Public Class RandomFunctionsTests
         Funciones.ObtenerAyBdeBeta(0.5, 0.1, a, b)
         Assert.Equal(12, a, 6)
         Assert.Equal(12, b, 6)
-        ' A spread too large for the mean is capped so that A stays positive.
+        ' A spread too large for the mean is capped: (0.9 / 0.5)² = 3.24 > 1 / 0.5 - 1 = 1 becomes
+        ' 0.99, so A = (1 - 0.5 - 0.5 · 0.99) / 0.99 = 0.005 / 0.99 and B = A.
         Funciones.ObtenerAyBdeBeta(0.5, 0.9, a, b)
-        Assert.True(a > 0 AndAlso b > 0)
+        Assert.Equal(0.005 / 0.99, a, 12)
+        Assert.Equal(a, b)
         For Each p In {Funciones.ProbPoisson(2, 1, 2), VariableAleatoria.ProbPoisson(2, 2, 1)}
             Assert.Equal(0.1353, p(0), 4)
             Assert.Equal(0.2707, p(1), 4)

@@ -51,7 +51,11 @@ Public Class SiteEffectsTests
                 Assert.True(f.GetFTValue(1, 1, k) >= 1)
             Next
         Next
-        Assert.True(FTSitioSismo.FTFuera(3, {0, 1.0}).GetFTValue(1, 1, 1) > 2)
+        ' At T = 0.5 (period 2): (1 + 25·0.5^1.5) / (1 + 35·0.5^2.94) = 9.83883 / 5.56078 = 1.76933;
+        ' soil 2: (1 + 23·0.5^1.8) / (1 + 22·0.5^3.35) / 1.76933 = 7.60501 / 3.15761 / 1.76933 = 1.36124;
+        ' soil 3: (0.9 + 8.6·0.5^1.2) / (1 + 5·0.5^2.8) / 1.76933 = 4.64337 / 1.71794 / 1.76933 = 1.52763.
+        Assert.Equal(1.36124, FTSitioSismo.FTFuera(2, {0, 0.1, 0.5, 1, 3}).GetFTValue(1, 1, 2), 5)
+        Assert.Equal(1.52763, FTSitioSismo.FTFuera(3, {0, 0.1, 0.5, 1, 3}).GetFTValue(1, 1, 2), 5)
     End Sub
 
     <Fact>
