@@ -64,6 +64,11 @@ Public Class GraphTests
         mvarAvance = pct
     End Sub
 
+    Private Shared Sub StopAfterFirstLevel(msg As String, pct As Double)
+        mvarAvance = pct
+        Throw New OperationCanceledException()
+    End Sub
+
     <Fact>
     Public Sub MapTiles()
         Dim grid As New ModGRN(TipoVariable.Float_4, 6, 6, -99, -98.5, 19, 19.5, 0)
@@ -99,6 +104,13 @@ Public Class GraphTests
         ' An empty prefix names the tiles by their quadkey alone, still inside the folder.
         Assert.Equal("", Graficas.GeneraMosaicoBing(grid, ColorStructure.DefaultStructure(), dir, "", 3))
         Assert.Equal({"0.png", "02.png", "023.png"}, Directory.GetFiles(dir).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f.Length).ToArray())
+        Directory.Delete(dir, True)
+        ' Levels 1 to 16 hold 5726623060 tiles, past the Integer range; the first level's 4 tiles
+        ' are reported before the handler stops the run.
+        AddHandler Graficas.Avance, AddressOf StopAfterFirstLevel
+        Assert.Throws(Of OperationCanceledException)(Function() Graficas.GeneraMosaicoBing(grid, ColorStructure.DefaultStructure(), dir, "", 16))
+        RemoveHandler Graficas.Avance, AddressOf StopAfterFirstLevel
+        Assert.Equal(400 / 5726623060.0, mvarAvance, 15)
         Directory.Delete(dir, True)
         Assert.Equal("Directory cannot be empty", Graficas.GeneraMosaicoBing(grid, ColorStructure.DefaultStructure(), "", "x"))
     End Sub

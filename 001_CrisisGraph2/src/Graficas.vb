@@ -86,7 +86,7 @@ Public Module Graficas
             Next
         End If
 
-        Dim numTiles As Integer
+        Dim numTiles As Long
         Try
             If Not Directory.Exists(DirectorioGeneral) Then
                 Directory.CreateDirectory(DirectorioGeneral)
@@ -113,7 +113,7 @@ Public Module Graficas
             Dim N As Integer = CInt(2 ^ zoom - 1)
             Dim Tamaño As Long = Microsoft.MapPoint.TileSystem.MapSize(zoom)  'Longitud del lado del mosaico en pixeles
 
-            Dim numTilesTotalMatriz As Integer = CInt((N + 1) ^ 2)
+            Dim numTilesTotalMatriz As Long = CLng((N + 1) ^ 2)
 
             For numMatrizAbj = 0 To N 'numtiles hacia abajo del loop
                 For numMatrizArr = 0 To N  'numtiles hacia la dercha del loop
@@ -159,6 +159,7 @@ Public Module Graficas
 
                         Dim file As String = dirZoom & qK & ".png"
                         bmp.Save(file, Imaging.ImageFormat.Png)
+                        bmp.Dispose()
 
                         numMosaicosWithBitMaps += 1
 
