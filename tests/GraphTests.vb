@@ -136,6 +136,13 @@ Public Class GraphTests
         Assert.Throws(Of IndexOutOfRangeException)(Function() mg.X(3, 1))
         Assert.Throws(Of IndexOutOfRangeException)(Function() mg.Y(1, 4))
         Assert.Throws(Of IndexOutOfRangeException)(Function() mg.NumPuntos(0))
+        ' Autoscaled all-negative values: -200 to -20 gives an axis from -200 to 0.
+        Dim negative As New MiniGRAPH()
+        negative.AddCurva(3, Color.Red, {1.0, 2.0}, {-200.0, -20.0})
+        negative.DibujaEnBM(400, 300, font, True, True)
+        Assert.Equal({0F, -200F}, {negative.EscalaLogica.Top, negative.EscalaLogica.Bottom})
+        p = negative.LogToPix(New PointF(1.5, -110))
+        SameColor(Color.Red, negative.BM.GetPixel(p.X, p.Y))
 
         Dim withGrid As New MiniGRAPH()
         Dim g As New ModGRN(TipoVariable.Float_4, 3, 3, 0, 2, 0, 2, 0)

@@ -595,6 +595,7 @@ Public Class MiniGRAPH
         ' The frame is drawn after the grid lines and before the curves, so curves lie on top of
         ' it.
         g.DrawRectangle(LapizEje, RectGRAF)
+        LapizEje.Dispose()
         'Dibujo de las curvas
         Dim ic As Integer
         ' Curves are drawn before the grid cells, so filled cells cover curves in the same area;
@@ -654,6 +655,7 @@ Public Class MiniGRAPH
                     AnchoPunto, AnchoPunto)
                 End If
             End If
+            CrvLapiz.Dispose()
         Next ic
         'Dibujo de las mallas (en pixeles) ---------------------------------------------------
         Dim im As Integer
@@ -688,6 +690,7 @@ Public Class MiniGRAPH
                     Rect = Rectangle.FromLTRB(pPix1.X, pPix2.Y, pPix2.X, pPix1.Y)
                     '-dibujo
                     g.FillRectangle(eCelda, Rect)
+                    eCelda.Dispose()
                 Next
             Next
         Next
@@ -764,7 +767,8 @@ Public Class MiniGRAPH
         Dim x1 As Double
         Dim x2 As Double
         x1 = Xmax : x2 = Xmin
-        ' After this x1 holds the larger limit; the magnitude m below is taken from it.
+        ' After this x1 holds the larger limit; the magnitude m below is taken from d, the larger
+        ' absolute value.
         If x1 < x2 Then Swap(x1, x2)
         Dim d As Double
         d = Math.Max(Math.Abs(x2), Math.Abs(x1))
@@ -779,7 +783,7 @@ Public Class MiniGRAPH
         Else
             ' The 0.3 shift moves the step one decade down for values near the bottom of a decade:
             ' 7.8 gives m = 0, but 1.5 gives m = -1 and a step of 0.1.
-            m = CInt(Int(Math.Log(x1) / Math.Log(10) - 0.3))
+            m = CInt(Int(Math.Log(d) / Math.Log(10) - 0.3))
             Xmax = (Int(Xmax / (10 ^ m)) + 1.0) * (10 ^ m)
             ' Int floors, so a negative minimum moves down: -0.3 with m = 0 becomes -1.
             Xmin = Int(Xmin / (10 ^ m)) * (10 ^ m)
