@@ -66,6 +66,12 @@ Public Class SiteEffectsTests
         curvas(3).Amplificacion(2) = 7
         ft.CurvasAmplificacion = curvas
         Assert.Equal(7, ft.GetFTValue(2, 2, 2))
+        ' An empty object takes the sizes of the levels and periods given before the curves.
+        Dim loaded As New FTSitioSismo()
+        loaded.PeriodosXml = ft.PeriodosXml
+        loaded.NivelesXml = ft.NivelesXml
+        loaded.CurvasAmplificacion = curvas
+        Assert.Equal(7, loaded.GetFTValue(2, 2, 2))
         curvas.RemoveAt(0)
         Assert.Throws(Of Exception)(Sub() ft.CurvasAmplificacion = curvas)
     End Sub

@@ -464,10 +464,10 @@ Public Class FTSitioSismo
             For Each A In value
                 maxTipoSismo = Math.Max(maxTipoSismo, A.IDTipoSismo)
             Next
-            ' Only the type dimension comes from the list. Levels and periods keep the sizes
-            ' the array already had, and all previous values are discarded. If the array was
-            ' never sized, nothing is stored and no error is raised.
-            ReDim mvarFT(maxTipoSismo, NumNiveles, NumPeriodos)
+            ' Only the type dimension comes from the list. Levels and periods take the sizes of
+            ' NivelesXml and PeriodosXml, which must be set first, and all previous values are
+            ' discarded.
+            ReDim mvarFT(maxTipoSismo, UBound(mvarAcel), UBound(mvarPeriodos))
             Dim cubo(maxTipoSismo, NumNiveles, NumPeriodos) As Boolean
             Dim ii As Integer, jj As Integer, kk As Integer
             For ii = 1 To NumTiposSismo
