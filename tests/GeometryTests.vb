@@ -32,6 +32,8 @@ Public Class GeometryTests
         Assert.Throws(Of InvalidCastException)(Function() sq.NormalVectorAtVertex(5))
         Assert.Null(sq(9))
 
+        sq.PonSentido(TipoSentido.Antihorario)
+        Assert.Equal(4, sq.Area, 9)
         sq.PonSentido(TipoSentido.Horario)
         Assert.Equal(-4, sq.Area, 9)
         Assert.Equal(0, sq(1).x)
@@ -43,6 +45,7 @@ Public Class GeometryTests
         Assert.Equal(5, sq.Nver)
         Assert.Equal(2, sq(3).x)
         sq.SetVertex(6, New PointType(0, 1))
+        sq.AddVertex(New PointType(0, 1))
         sq.AddVertex(New PointType(0, 1))
         sq.QuitaDuplicados()
         Assert.Equal(6, sq.Nver)

@@ -343,42 +343,45 @@ Imports Crisis.Math.LinAlg
         pot = New System.IO.FileStream(Archivo, System.IO.FileMode.Open,
                                          System.IO.FileAccess.Read, System.IO.FileShare.None)
         rr = New System.IO.BinaryReader(pot)
-        ' File layout: an Int32 polygon count, then one Int32 offset per polygon. Each record
-        ' holds an Int32 vertex count, 20 chars of name, an Int32 attribute, four singles, and
-        ' then x,y single pairs.
-        NoPols = rr.ReadInt32
-        ReDim Links(NoPols)
-        ' An out-of-range Kpol returns 0 before Clear, so the polygon is left unchanged.
-        If (Kpol <= 0) Or (Kpol > NoPols) Then
-            'el archivo no contiene el polígono Kpol
-            pot.Close() : pot.Dispose() : rr.Close()
-            Return 0
-        End If
-        Clear()
+        Try
+            ' File layout: an Int32 polygon count, then one Int32 offset per polygon. Each record
+            ' holds an Int32 vertex count, 20 chars of name, an Int32 attribute, four singles, and
+            ' then x,y single pairs.
+            NoPols = rr.ReadInt32
+            ReDim Links(NoPols)
+            ' An out-of-range Kpol returns 0 before Clear, so the polygon is left unchanged.
+            If (Kpol <= 0) Or (Kpol > NoPols) Then
+                'el archivo no contiene el polígono Kpol
+                pot.Close() : pot.Dispose() : rr.Close()
+                Return 0
+            End If
+            Clear()
 
-        For k = 1 To NoPols
-            Links(k) = rr.ReadInt32
-        Next k
-        ' Stored offsets are 1-based byte positions. An offset of 5 means byte 4 of the stream.
-        pot.Position = Links(Kpol) - 1
-        Nver = rr.ReadInt32
-        mvarNombrePol = ""
-        ' All 20 chars are appended, so any padding in the stored name is kept.
-        cadena = rr.ReadChars(20)
-        For k = 0 To 19
-            mvarNombrePol += cadena(k)
-        Next
-        mvarAtributo = rr.ReadInt32
-        p = rr.ReadSingle : q = rr.ReadSingle : r = rr.ReadSingle : t = rr.ReadSingle
+            For k = 1 To NoPols
+                Links(k) = rr.ReadInt32
+            Next k
+            ' Stored offsets are 1-based byte positions. An offset of 5 means byte 4 of the stream.
+            pot.Position = Links(Kpol) - 1
+            Nver = rr.ReadInt32
+            mvarNombrePol = ""
+            ' All 20 chars are appended, so any padding in the stored name is kept.
+            cadena = rr.ReadChars(20)
+            For k = 0 To 19
+                mvarNombrePol += cadena(k)
+            Next
+            mvarAtributo = rr.ReadInt32
+            p = rr.ReadSingle : q = rr.ReadSingle : r = rr.ReadSingle : t = rr.ReadSingle
 
-        ReDim mvarVertice(Nver)
-        For k = 1 To Nver
-            ' Coordinates are stored in single precision and the file carries no Z, so z is 0.
-            mvarVertice(k) = New PointType(rr.ReadSingle, rr.ReadSingle, 0.0)
-        Next k
-        pot.Close()
-        rr.Close()
-        pot.Dispose()
+            ReDim mvarVertice(Nver)
+            For k = 1 To Nver
+                ' Coordinates are stored in single precision and the file carries no Z, so z is 0.
+                mvarVertice(k) = New PointType(rr.ReadSingle, rr.ReadSingle, 0.0)
+            Next k
+        Finally
+            pot.Close()
+            rr.Close()
+            pot.Dispose()
+        End Try
         Return Nver
     End Function
 
@@ -396,10 +399,13 @@ Imports Crisis.Math.LinAlg
         pot = New System.IO.FileStream(Archivo, System.IO.FileMode.Open,
                                          System.IO.FileAccess.Read, System.IO.FileShare.None)
         rr = New System.IO.BinaryReader(pot)
-        NoPols = rr.ReadInt32
-        ' The stream must be closed here, because every LeeUnPoligono2D call below reopens the
-        ' file with FileShare.None.
-        pot.Close() : rr.Close()
+        Try
+            NoPols = rr.ReadInt32
+        Finally
+            ' The stream must be closed here, because every LeeUnPoligono2D call below reopens the
+            ' file with FileShare.None.
+            pot.Close() : rr.Close()
+        End Try
         ' The returned array is 1-based. Slot 0 stays Nothing.
         Dim Polis(NoPols) As Poligono
         For k = 1 To NoPols
@@ -515,7 +521,7 @@ Imports Crisis.Math.LinAlg
             Area += area0
         Next k
         ' A zero-area polygon or a zero Sentido never triggers a reversal.
-        If Area * Sentido > 0 Then
+        If Area * Sentido < 0 Then
             ' The reversal reads from a snapshot, because copying in place would overwrite
             ' vertices that are still needed.
             Dim newVert As New Poligono(Nver)
@@ -535,16 +541,16 @@ Imports Crisis.Math.LinAlg
     ''' </param>
     Public Sub QuitaDuplicados(Optional ByVal incluyeZ As Boolean = True)
         Dim k As Integer
-        If Nver <= 0 Then Exit Sub
+        If Nver <= 1 Then Exit Sub
         k = 1
         Do
             If incluyeZ Then
-                If mvarVertice(k) = mvarVertice(k + 1) Then RemoveVertice(k)
+                If mvarVertice(k) = mvarVertice(k + 1) Then RemoveVertice(k) : k -= 1
             Else
                 ' Only neighbours within 1..Nver are compared. The last vertex is never compared
                 ' with the first.
                 If mvarVertice(k).x = mvarVertice(k + 1).x And mvarVertice(k).y = mvarVertice(k + 1).y Then _
-                    RemoveVertice(k)
+                    RemoveVertice(k) : k -= 1
             End If
             k += 1
         Loop While k <= Nver - 1

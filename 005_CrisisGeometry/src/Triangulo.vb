@@ -23,6 +23,6 @@ End Class
 ''' The orientation Poligono.PonSentido gives an outline.
 ''' </summary>
 Public Enum TipoSentido
-    Horario = 1
-    Antihorario = -1
+    Horario = -1
+    Antihorario = 1
 End Enum
