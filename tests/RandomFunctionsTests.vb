@@ -82,6 +82,16 @@ Public Class RandomFunctionsTests
         v.Llena(1, 1, 0, 0, 1, TipoDistribucion.Gamma, False)
         Assert.Equal(0.5, v.ProbNoEx(Math.Log(2)), 3)
         Assert.Equal(Math.Log(2), v.InverseCDF(0.5), 2)
+        ' Zero dispersion: all the mass at 5.
+        v.Llena(5, 0, 0, 0, 1, TipoDistribucion.Gamma, False)
+        Assert.Equal({0.0, 1.0}, {v.ProbNoEx(4), v.ProbNoEx(6)})
+        ' Coefficient of variation 3: P(X <= 31) = 0.99897, so 0.9995 lies past Central + 10·Dispersion.
+        Dim wide As New VariableAleatoria(TipoDistribucion.Gamma)
+        wide.Llena(1, 3, 0, 0, 1, TipoDistribucion.Gamma, False)
+        Assert.Equal(0.99897, wide.ProbNoEx(31), 5)
+        Dim q = Task.Run(Function() wide.InverseCDF(0.9995))
+        Assert.True(q.Wait(10000))
+        Assert.InRange(wide.ProbNoEx(q.Result), 0.9994, 0.9996)
         ' Truncated normal to [10, 20]: half the mass below 10 is removed.
         v.Llena(10, 2, 10, 20, 1, TipoDistribucion.Normal, True)
         Assert.Equal(0, v.ProbNoEx(9))

@@ -98,9 +98,13 @@ Public Structure VariableAleatoria
             Case TipoDistribucion.Beta, TipoDistribucion.Gamma
                 Xa = 0  'Valor de xi para el que la probabilidad es cero
                 Pa = 0
-                ' The Gamma bracket treats Central+10·Dispersion as having probability 1.
+                ' The Gamma bracket treats Central+10·Dispersion as having probability 1, moved out
+                ' by 10·Dispersion while its probability falls short of prob by more than Epsilon.
                 Xb = IIf(Tipo = TipoDistribucion.Beta, 1, Central + 10 * Dispersion)  'Valor de xi para el que es 1
                 Pb = 1
+                Do While Tipo = TipoDistribucion.Gamma And Me.ProbNoEx(Xb) < prob - Epsilon
+                    Xb += 10 * Dispersion
+                Loop
 
                 'Esto se repite hasta que se cumpla que Math.Abs(Pc - prob) <= Epsilon
                 Do
@@ -798,7 +802,7 @@ Public Structure VariableAleatoria
                 If x <= 0 Or Me.Central <= 0 Then
                     Return 0
                 ElseIf Me.Dispersion = 0 Then
-                    If x <= Me.Central Then
+                    If x >= Me.Central Then
                         Return 1
                     Else
                         Return 0
