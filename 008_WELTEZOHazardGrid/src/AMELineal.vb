@@ -115,8 +115,8 @@ Public Class AMELineal
                 mvarFs.Position = 0
                 Dim bw As New IO.BinaryWriter(mvarFs)
                 WriteHead(bw)
-                mvarFs.Close()
             End If
+            mvarFs.Close()
         End If
         mvarFilename = ""
         ReDim mvarNombreEscenarios(0)
@@ -222,7 +222,7 @@ Public Class AMELineal
             Me.ReadScenario(numScenario)
         End If
 
-        mallaSalida = Me.CurrentScenarioGridHeader(Me.NumIntensities, numMoment)
+        mallaSalida = Me.CurrentScenarioGridHeader(numIntensity, numMoment)
 
         ' Row and column 0 are allocated but never filled, so they stay at 0. Valid cells run from
         ' 1 to Nx and from 1 to Ny.
@@ -247,7 +247,12 @@ Public Class AMELineal
         mvarFilename = Archivo
         mvarFs = New IO.FileStream(Archivo, IO.FileMode.Open, IO.FileAccess.Read)
         bw = New IO.BinaryReader(mvarFs)
-        ReadHead(bw)
+        Try
+            ReadHead(bw)
+        Catch
+            mvarFs.Close()
+            Throw
+        End Try
         ReDim mvarPointers(0 To mvarNumScenarios + 1)
         ReDim mvarNombreEscenarios(0 To mvarNumScenarios)
         ReDim mvarFrecuencias(0 To mvarNumScenarios)
@@ -484,9 +489,9 @@ Public Class AMELineal
                         ulFrec = HazardGrid.GetIntensidad(1, iPr, 1, Punto, Nothing)
                         loVrDiscreta(iPr).SetZValue(iX, iy, ulFrec)
                         ' Points outside the hazard grid give NaN, and Math.Min/Math.Max return
-                        ' NaN when either argument is NaN. A single such point therefore makes
-                        ' both Zlo and Zhi NaN.
-                        uZmin = Math.Min(uZmin, ulFrec) : uZmax = Math.Max(uZmax, ulFrec)
+                        ' NaN when either argument is NaN, so such points are left out of Zlo
+                        ' and Zhi.
+                        If Not Double.IsNaN(ulFrec) Then uZmin = Math.Min(uZmin, ulFrec) : uZmax = Math.Max(uZmax, ulFrec)
                     Next
                 Next
                 Call CType(loVrDiscreta(iPr), FileTypes.GridHeader).SetZlo(uZmin)

@@ -530,7 +530,9 @@ Public Class AMENormal
             ReadScenario(numEscenario)
         End If
         ' The bitmap has a white background and uses an 8-point sans-serif font.
-        dibujo = New GraficaWELTEZO(zoom, width, height, Color.White, New Font(FontFamily.GenericSansSerif, 8, FontStyle.Regular, GraphicsUnit.Point))
+        Using fuente As New Font(FontFamily.GenericSansSerif, 8, FontStyle.Regular, GraphicsUnit.Point)
+            dibujo = New GraficaWELTEZO(zoom, width, height, Color.White, fuente)
+        End Using
         dibujo.DibujaGRN(mvarScenario.mvarGrids(numIntensity, numMoment), ce, 0)
         Return dibujo.BM
     End Function

@@ -103,8 +103,8 @@ Public Class AMEParametrico
 				mvarFs.Position = 0	'Se situa al principio para escribir las cabeceras
 				Dim bw As New BinaryWriter(mvarFs)
 				WriteHead(bw)
-				mvarFs.Close()
 			End If
+			mvarFs.Close()
 		End If
 
 		mvarFile = ""
@@ -295,7 +295,9 @@ Public Class AMEParametrico
 		If Not (numEscenario = mvarCurrentScenario) Then
 			ReadScenario(numEscenario)
 		End If
-		grafWeltezo = New GraficaWELTEZO(zoom, width, height, Color.White, New Font(FontFamily.GenericSansSerif, 8, FontStyle.Regular, GraphicsUnit.Point))
+		Using fuente As New Font(FontFamily.GenericSansSerif, 8, FontStyle.Regular, GraphicsUnit.Point)
+			grafWeltezo = New GraficaWELTEZO(zoom, width, height, Color.White, fuente)
+		End Using
 		mvarEscPar.DrawBitMap(grafWeltezo, numIntensity, numMoment, ce)
 		resu = grafWeltezo.BM
 		Return resu
@@ -375,7 +377,7 @@ Public Class AMEParametrico
 			ReadScenario(numScenario)
 		End If
 
-		gh = Me.CurrentScenarioGridHeader(NumIntensities, numMoment)
+		gh = Me.CurrentScenarioGridHeader(numIntensity, numMoment)
 		' The grid is indexed from 1, and row 0 and column 0 stay empty.
 		ReDim Grid(gh.Nx, gh.Ny)
 
@@ -441,7 +443,12 @@ Public Class AMEParametrico
 
 		' The read order must match WriteHead and OpenWrite: class name, metadata, intensity
 		' count, scenario count, attenuation data, then the scenarios.
-		ReadHead(br)
+		Try
+			ReadHead(br)
+		Catch
+			mvarFs.Close()
+			Throw
+		End Try
 
 		'Ensure that the models of atenuación exist when reading the file
 		For i = 1 To Crisis.Attenuation.Attenuation.ModeloAtenuacion.NUM_MODBI
