@@ -138,6 +138,21 @@ Public Class HecRasTests
         Assert.Equal(9.18958, ame.GetIntensidad(1, 2, 1, centre), 0.0001)
         Assert.Equal(0, ame.GetIntensidad(1, 2, 1, bank))
         ame.Close()
+
+        ' Stations from -10 m: the first point of each section lies before the cut line's start and
+        ' is placed back along its first segment.
+        Dim shifted = SampleProject()
+        Dim geom = Path.ChangeExtension(shifted, "g01")
+        File.WriteAllText(geom, File.ReadAllText(geom).Replace("       0     105      50", "     -10     105      50"))
+        Dim moved As New CtrlHecRas()
+        Assert.Empty(moved.Inicializa(shifted, 21, 31, "WGS84", "North", 14))
+        moved.ArmaArchivoPerfiles(Perfiles())
+        Dim file3 = Path.Combine(Path.GetDirectoryName(shifted), "moved.ame")
+        Assert.Empty(moved.EjecutarSteadyFlow(0.3, Metadata("Flood depth"), file3))
+        Assert.True(ame.OpenRead(file3))
+        ' The sections are now 210 m wide: D = (100 / 210)^0.6 = 0.640717.
+        Assert.Equal(0.640717, ame.GetIntensidad(1, 1, 1, centre), 0.00001)
+        ame.Close()
     End Sub
 
     <Fact>

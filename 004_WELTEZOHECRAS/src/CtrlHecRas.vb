@@ -786,7 +786,8 @@ Public Class CtrlHecRas
    End Function 'Dada una distancia sobre la línea (S2), busca el indice i que esta a la derecha de S2, en el que S2 se encuentra entre valores de una matriz
    ''' <summary>
    ''' Expects ascending cumulative distances. Returns i where Valores_X(i) ≤ X ≤ Valores_X(i+1),
-   ''' and returns n when X is at or past the last value.
+   ''' returns n when X is at or past the last value and 1 when X is before the first, so such
+   ''' stations are extrapolated along the last or the first segment.
    ''' </summary>
    Private Function IndiceTramo(Valores_X() As Double, X As Double) As Integer
        Dim n As Integer = UBound(Valores_X, 1)
@@ -794,7 +795,7 @@ Public Class CtrlHecRas
        If X >= Valores_X(n) Then
            Return n
        Else
-           For i = 1 To UBound(Valores_X, 1)
+           For i = 1 To n - 1
                If Valores_X(i) = X Then
                    Return i
                Else
@@ -806,7 +807,7 @@ Public Class CtrlHecRas
                End If
            Next
        End If
-       Return 0
+       Return 1
    End Function
    ''' <summary>
    ''' Gasto of M(1..UBound) goes into a zero-based array; M(0) is ignored.
