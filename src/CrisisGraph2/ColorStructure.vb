@@ -78,7 +78,6 @@ Imports System.Xml.Serialization
             Dim ncolors As Integer = Value.Count
             ' The levels array is resized to the color count.
             ReDim Preserve mvarZrel(ncolors - 1)
-            Dim nc As Integer = Me.NumColores
         End Set
     End Property
     ''' <summary> Colores codificados en enteros ( 4 bytes de A,R,G y B ) </summary>

@@ -103,23 +103,19 @@ Public Module Graficas
             numTilesTotales += numTiles * numTiles
         Next
 
-        Dim numMosaicosWithBitMaps As Long = 0
-        Dim numTilesMatrizAbj As Long = 0
+        Dim numTilesRecorridos As Long = 0
         ' No separator is added between the prefix and the quadkey.
-        Dim dirZoom As String = DirectorioGeneral & Path.DirectorySeparatorChar & namePrefix.Trim
+        Dim rutaPrefijo As String = DirectorioGeneral & Path.DirectorySeparatorChar & namePrefix.Trim
         For zoom = 1 To zoomMax
 
             'N será el numero de mosaicos en cada eje
             Dim N As Integer = CInt(2 ^ zoom - 1)
-            Dim Tamaño As Long = Microsoft.MapPoint.TileSystem.MapSize(zoom)  'Longitud del lado del mosaico en pixeles
 
-            Dim numTilesTotalMatriz As Long = CLng((N + 1) ^ 2)
-
-            For numMatrizAbj = 0 To N 'numtiles hacia abajo del loop
-                For numMatrizArr = 0 To N  'numtiles hacia la dercha del loop
+            For tileX = 0 To N 'mosaicos hacia la derecha
+                For tileY = 0 To N  'mosaicos hacia abajo
 
                     Dim p As New Point, p2 As New Point
-                    Microsoft.MapPoint.TileSystem.TileXYToPixelXY(numMatrizAbj, numMatrizArr, p.X, p.Y)
+                    Microsoft.MapPoint.TileSystem.TileXYToPixelXY(tileX, tileY, p.X, p.Y)
                     ' Adding 255 reaches the last pixel of the 256-pixel tile, inclusive.
                     p2.X = p.X + 255
                     p2.Y = p.Y + 255
@@ -133,13 +129,13 @@ Public Module Graficas
                     'check if bing tile has a section with data:
                     If tileBoundaries.Intersects(malla.MyGridHeader.ToBoundingBox) Then
 
-                        Dim qK As String = Microsoft.MapPoint.TileSystem.TileXYToQuadKey(numMatrizAbj, numMatrizArr, zoom)
+                        Dim qK As String = Microsoft.MapPoint.TileSystem.TileXYToQuadKey(tileX, tileY, zoom)
                         Dim bmp As New Bitmap(256, 256)
-                        For rr As Integer = 0 To 255
-                            For cc As Integer = 0 To 255
+                        For col As Integer = 0 To 255
+                            For fila As Integer = 0 To 255
 
-                                Dim x As Integer = p.X + rr
-                                Dim y As Integer = p.Y + cc
+                                Dim x As Integer = p.X + col
+                                Dim y As Integer = p.Y + fila
 
                                 Dim pp As New PointType(0, 0, 0)
                                 ' Latitude goes into pp.y and longitude into pp.x.
@@ -148,27 +144,25 @@ Public Module Graficas
                                 If malla.InsideGrid(pp) Then
                                     Dim zz As Double = malla.GetZValue(pp, TipoInterpolacion.BSpline)
                                     Dim c As System.Drawing.Color = CE.GetColor(zz, malla.Zhi, malla.Zlo)
-                                    bmp.SetPixel(rr, cc, c)
+                                    bmp.SetPixel(col, fila, c)
                                 Else
                                     ' Pixels outside the grid stay transparent so the tile can
                                     ' overlay other layers.
-                                    bmp.SetPixel(rr, cc, Color.Transparent)
+                                    bmp.SetPixel(col, fila, Color.Transparent)
                                 End If
                             Next
                         Next
 
-                        Dim file As String = dirZoom & qK & ".png"
+                        Dim file As String = rutaPrefijo & qK & ".png"
                         bmp.Save(file, Imaging.ImageFormat.Png)
                         bmp.Dispose()
 
-                        numMosaicosWithBitMaps += 1
-
                     End If
                     ' Skipped tiles are counted too, so progress reaches 100 after the last level.
-                    numTilesMatrizAbj += 1
+                    numTilesRecorridos += 1
                 Next
             Next
-            RaiseEvent Avance("Bing Tiles are being created", numTilesMatrizAbj / numTilesTotales * 100)
+            RaiseEvent Avance("Bing Tiles are being created", numTilesRecorridos / numTilesTotales * 100)
         Next
         Return ""
     End Function
