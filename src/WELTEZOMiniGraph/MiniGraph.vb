@@ -84,7 +84,6 @@ Public Class MiniGRAPH
         ' The array is 1-based: the first call creates index 1 and slot 0 is never filled.
         ' NumCurvas is the upper bound, 0 while the array is Nothing.
         ReDim Preserve Curvas(n + 1)
-        Curvas(n + 1) = New Curva
         Curvas(n + 1) = newCurva
     End Sub
 
@@ -97,7 +96,6 @@ Public Class MiniGRAPH
         Dim n As Integer
         n = NumCurvas
         ReDim Preserve Curvas(n + 1)
-        Curvas(n + 1) = New Curva
         Curvas(n + 1) = c
     End Sub
     'Mallas
@@ -106,7 +104,6 @@ Public Class MiniGRAPH
         Dim m As Integer
         m = NumMallas
         ReDim Preserve Mallas(m + 1)
-        Mallas(m + 1) = New Malla
         Mallas(m + 1) = grd
     End Sub
     'Transformaciones logicas a pixel
