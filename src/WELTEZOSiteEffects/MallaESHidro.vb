@@ -64,15 +64,15 @@ Public Class MallaESHidro
         ' Sacamos el tipo de área urban
         Dim AreaUrbana = Me.mvarAreasUrbanas.SacaAtributoPreferido(punto)
         Dim AA, BB As Double
-        Dim word As Byte
+        Dim tipoArea As Byte
         If AreaUrbana Is Nothing Then
-            word = FileTypes.TipoDeAreasUrbanas.SinDefinir
+            tipoArea = FileTypes.TipoDeAreasUrbanas.SinDefinir
         Else
-            word = CType(AreaUrbana, Byte)
+            tipoArea = CType(AreaUrbana, Byte)
         End If
         ' Unlisted area types, including SinDefinir, leave AA and BB at 0. The branches below
         ' then give X = 1.56.
-        Select Case word
+        Select Case tipoArea
             Case FileTypes.TipoDeAreasUrbanas.Suburbana ' Suburbana, campestre
                 AA = 0.099
                 BB = 245.0

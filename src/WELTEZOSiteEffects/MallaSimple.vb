@@ -72,7 +72,7 @@ Public Class MallaSimple
         If T <= mvarPeriodos(1) Then Return mvarAmpli(1)
         If T >= mvarPeriodos(NumPeriodos) Then Return mvarAmpli(NumPeriodos)
         Dim i As Integer
-        Dim a As Double, b As Double
+        Dim a As Double
         ' Any T below the last period meets the test by i = NumPeriodos, so the throw below is
         ' reached only when T is NaN.
         For i = 2 To NumPeriodos
