@@ -296,19 +296,15 @@ Public Class CtrlHecRas
    Private Function ExtraeResultados(AMEFileNAme As String, md As MetaDatosCAPRA, CoefVar As Single) As ArrayList
        Dim nvert As Integer
        Dim aerrores As New ArrayList
-       Dim carpeta As String = Path.GetDirectoryName(ProjectFile) 'Directory to create temporary files
-       Dim nomsin As String = Path.GetFileNameWithoutExtension(ProjectFile) 'Project fine name without extension
        Dim NPerf As Integer = hecras.SteadyFlow_nProfile  'Number of profiles
 
        'Extraigo la geometría
-       Dim estababien As Boolean = False
        RaiseEvent Avance(0, mvarRecursos.LabelExtractingResults)
        For r = 1 To hecras.Geometry.nRiver
            For re = 1 To hecras.Geometry.nReach(r)
                For sr = 1 To hecras.Geometry.nNode(r, re)
                    mvarGeometria.Rio(r).Reach(re).RS(sr).XS_xyz = ArmaXYZ(mvarGeometria.Rio(r).Reach(re).RS(sr).LinePoint, mvarGeometria.Rio(r).Reach(re).RS(sr).Stat_Elev)
 
-                   If sr <> 1 Then estababien = True
                    mvarGeometria.Rio(r).Reach(re).RS(sr).XS_pt = ArmaXYZ_PT(mvarGeometria.Rio(r).Reach(re).RS(sr).XS_xyz)
                    If sr > 1 Then
                        ' The polygon of section sr−1 reaches to section sr, so the last section
@@ -354,13 +350,10 @@ Public Class CtrlHecRas
        ame.OpenWrite(AMEFileNAme)
 
        For p = 1 To NPerf
-           Dim Nombre As String
-
            ' A NumInt other than 1 or 2 adds no scenario, but the file is still closed below.
            Select Case md.NumInt
                Case 1
                    'Crea las mallas:---------
-                   Nombre = carpeta & "\" & nomsin & "_" & p & ".grd"
                    Dim malla As New ModGRN(TipoVariable.Float_4)
                    ' A discharge of zero or less gets a 2×2 zero grid over the same limits, so
                    ' every profile still adds a scenario.
@@ -386,7 +379,6 @@ Public Class CtrlHecRas
                    'Crea las mallas:---------
                    Dim mallaT As New ModGRN(TipoVariable.Float_4)
                    Dim mallaV As New ModGRN(TipoVariable.Float_4)
-                   Nombre = carpeta & "\" & nomsin & "_" & p & ".grd"
                    'Indirectally seting the scenifc Data from the form Captura 
                    If mvarDatosAME(p).Gasto <= 0 Then
                        mallaT = CreaGRDCero(Me.Limites)
@@ -415,14 +407,14 @@ Public Class CtrlHecRas
    ''' every location gets the same flow vector.
    ''' </summary>
    Public Sub ArmaArchivoPerfiles(Datos() As DatosEscenario)
-       Dim govhecrasfile As New StreamReader(SteadyFlowFile)
+       Dim lectorFlujo As New StreamReader(SteadyFlowFile)
        Dim previos As New ArrayList
        Dim BuscaProfiles As Boolean = False
-       Do While govhecrasfile.EndOfStream = False
-           previos.Add(govhecrasfile.ReadLine)
+       Do While lectorFlujo.EndOfStream = False
+           previos.Add(lectorFlujo.ReadLine)
        Loop
-       govhecrasfile.Close()
-       Dim govhecrasfile2 As New StreamWriter(SteadyFlowFile, False)
+       lectorFlujo.Close()
+       Dim escritorFlujo As New StreamWriter(SteadyFlowFile, False)
        Dim linea2 As String
        Dim ind As Integer = 0
        For f = 0 To previos.Count - 1
@@ -431,7 +423,7 @@ Public Class CtrlHecRas
                ' UBound equals the profile count because index 0 is unused. Example: Datos(0..4)
                ' gives 4 profiles.
                linea2 = "Number of Profiles= " & UBound(Datos)
-               govhecrasfile2.WriteLine(linea2)
+               escritorFlujo.WriteLine(linea2)
            ElseIf Mid(previos(f), 1, 14) = "Profile Names=" Then
                linea2 = ""
                For i = 1 To UBound(Datos)
@@ -441,10 +433,10 @@ Public Class CtrlHecRas
                        linea2 = linea2 & "," & Datos(i).Nombre
                    End If
                Next
-               govhecrasfile2.WriteLine(linea2)
+               escritorFlujo.WriteLine(linea2)
            ElseIf Mid(previos(f), 1, 15) = "River Rch & RM=" Then
                BuscaProfiles = True
-               govhecrasfile2.WriteLine(previos(f))
+               escritorFlujo.WriteLine(previos(f))
                ' Advancing f skips the line right after the location header, which is the first
                ' old flow row. The remaining old rows are dropped by the BuscaProfiles branch
                ' below.
@@ -454,7 +446,7 @@ Public Class CtrlHecRas
                Dim formato() As String
                formato = FormatProfilesNames(Flujo)
                For r = 0 To UBound(formato)
-                   govhecrasfile2.WriteLine(formato(r))
+                   escritorFlujo.WriteLine(formato(r))
                Next
                ind = ind + 1
            Else
@@ -468,10 +460,10 @@ Public Class CtrlHecRas
                        BuscaProfiles = False
                    End If
                End If
-               govhecrasfile2.WriteLine(previos(f))
+               escritorFlujo.WriteLine(previos(f))
            End If
        Next
-       govhecrasfile2.Close()
+       escritorFlujo.Close()
        ' ExtraeResultados reads mvarDatosAME(p) for p = 1 to NPerf, so this must run before
        ' EjecutarSteadyFlow. The project is reopened so the controller picks up the rewritten
        ' flow file.
@@ -484,15 +476,12 @@ Public Class CtrlHecRas
    ''' </summary>
    Private Function CreaGeometria(ByRef errores As ArrayList) As GeomData
        Dim G As GeomData = LeeGeometria(hecras.CurrentGeomFile)
-       Dim carpeta As String = Path.GetDirectoryName(ProjectFile) 'Directory to create temporary files
-       Dim estababien As Boolean = False
        errores = New ArrayList
        'Extraigo la geometría
        For r = 1 To hecras.Geometry.nRiver
            For re = 1 To hecras.Geometry.nReach(r)
                For sr = 1 To hecras.Geometry.nNode(r, re)
                    G.Rio(r).Reach(re).RS(sr).XS_xyz = ArmaXYZ(G.Rio(r).Reach(re).RS(sr).LinePoint, G.Rio(r).Reach(re).RS(sr).Stat_Elev)
-                   If sr <> 1 Then estababien = True
                    G.Rio(r).Reach(re).RS(sr).XS_pt = ArmaXYZ_PT(G.Rio(r).Reach(re).RS(sr).XS_xyz)
                    If sr > 1 Then
                        G.Rio(r).Reach(re).RS(sr - 1).RS_Polygono = ArmaPoligono(G.Rio(r).Reach(re).RS(sr - 1).XS_pt, G.Rio(r).Reach(re).RS(sr).XS_pt)
@@ -500,7 +489,7 @@ Public Class CtrlHecRas
                        If G.Rio(r).Reach(re).RS(sr - 1).RS_Polygono.IsComplex(msg1) = True Then
                            Dim nr1 As String = Trim(hecras.Geometry.NodeRS(r, re, sr - 1))
                            Dim nr2 As String = Trim(hecras.Geometry.NodeRS(r, re, sr))
-                           errores.Add(mvarRecursos.ErrorSection(nr1.ToString, nr2.ToString, (sr - 1).ToString))
+                           errores.Add(mvarRecursos.ErrorSection(nr1, nr2, (sr - 1).ToString))
                        End If
                    End If
 
@@ -602,7 +591,6 @@ Public Class CtrlHecRas
            sec4(i - im2 + 1) = New PointType(Secc2(i))
        Next
 
-       Dim msg As String = ""
        Dim Polos(2) As Poligono
        Polos(1) = ArmaPoligono(sec1, sec3)
        Polos(2) = ArmaPoligono(sec2, sec4)
@@ -618,15 +606,10 @@ Public Class CtrlHecRas
        Dim lector As New StreamReader(Nomarch)
        Dim linea, sublin, reach, rstype As String
        Dim G As GeomData
-       Dim sincoment() As String
-       Dim a As New ArrayList
-       Dim coment As Integer = 0
-       Dim sincom As New ArrayList
-       Dim i, cp, y, z As Integer
+       Dim campos() As String
+       Dim y As Integer
        Dim nsites, ns, nr, re, rs As Integer
 
-       cp = 0
-       i = 0
        ReDim G.Rio(hecras.Geometry.nRiver)
        'I need to initialize the geometry data variable
        For r = 1 To hecras.Geometry.nRiver
@@ -647,15 +630,15 @@ Public Class CtrlHecRas
                ' The text after "=" is split on commas: field 0 is the river name and field 1 is
                ' the reach name.
                reach = Mid(linea, 13, linea.Length - 12)
-               sincoment = Split(reach, ",")
-               nr = hecras.Geometry.RiverIndex(sincoment(0))
-               re = hecras.Geometry.ReachIndex(nr, sincoment(1))
+               campos = Split(reach, ",")
+               nr = hecras.Geometry.RiverIndex(campos(0))
+               re = hecras.Geometry.ReachIndex(nr, campos(1))
            End If
            If Mid(linea, 1, 23) = "Type RM Length L Ch R =" Then 'identifica el RM de la sección
                rstype = Mid(linea, 24, linea.Length - 23)
-               sincoment = Split(rstype, ",")
+               campos = Split(rstype, ",")
                ' The second field of the type line is the RS name used to find the node index.
-               rs = hecras.Geometry.NodeIndex(nr, re, sincoment(1))
+               rs = hecras.Geometry.NodeIndex(nr, re, campos(1))
            End If
            If Mid(linea, 1, 16) = "XS GIS Cut Line=" Then 'identifica el nombre de la sección
                sublin = Mid(linea, 17, linea.Length - 16)
@@ -738,9 +721,7 @@ Public Class CtrlHecRas
        Dim Diry(UBound(XY, 1)) As Integer
        Dim Tramo(UBound(Z, 1)) As Integer
        Dim Yactual As Double
-       Dim Lw As Double
        Dim X3(UBound(Z, 1), 2) As Double
-       Dim rr As Double = Z(UBound(Z, 1), 0) 'Último punto con elevación
        Dim ZZ(UBound(Z, 1)) As Double
        X(1) = 0
        For i = 2 To UBound(XY, 1)
@@ -767,12 +748,11 @@ Public Class CtrlHecRas
        For i = 1 To UBound(Z, 1)
            ZZ(i) = Z(i, 0)
        Next
-       Yactual = X.Last / rr
        ' Stations are used unscaled, so they are taken to be in the same units as the cut-line
        ' coordinates.
        Yactual = 1
        For i = 1 To UBound(Z, 1)
-           Tramo(i) = (IndiceTramo(X, ZZ(i)))
+           Tramo(i) = IndiceTramo(X, ZZ(i))
            ' Each station is placed along the cut line: IndiceTramo picks the segment whose
            ' cumulative start distance lies at or below the station, then the point moves
            ' (station − segment start) along that segment's direction. Example: cut line
@@ -839,9 +819,8 @@ Public Class CtrlHecRas
        End Try
        Dim Secc As New PointType
        Dim x As Single
-       Dim ConMDA As New GeomData
+       Dim ConMDA As GeomData = G
        Dim narray As Integer
-       ConMDA = G
        For i = 1 To nvert
            ' Output element nvert − i + 1 is stored in section i, so the output arrays are read
            ' in reverse of the node index.
@@ -911,12 +890,10 @@ Public Class CtrlHecRas
                For rs = 1 To ns - 1
                    If rs < ns Then
                        Dim pmin As System.Drawing.Point
-                       Dim pmin1 As New PointType
-                       Dim pmin2 As New PointType
-                       G.Rio(r).Reach(rr).RS(rs).RS_Polygono.GetBounds(pmin1, pmin2)
-                       ' pmin2 is used as the lower corner and pmin1 as the upper corner of the
-                       ' polygon's box.
-                       Dim mDLpoly As New BoundingBox(pmin2.x, pmin1.x, pmin2.y, pmin1.y)
+                       Dim pmaxPol As New PointType
+                       Dim pminPol As New PointType
+                       G.Rio(r).Reach(rr).RS(rs).RS_Polygono.GetBounds(pmaxPol, pminPol)
+                       Dim mDLpoly As New BoundingBox(pminPol.x, pmaxPol.x, pminPol.y, pmaxPol.y)
                        pmin = Malla.SacaIndices(New PointType(mDLpoly.Xmin, mDLpoly.Ymin), TipoInterpolacion.BiLineal)
                        Dim psup As System.Drawing.Point = Malla.SacaIndices(New PointType(mDLpoly.Xmax, mDLpoly.Ymax), TipoInterpolacion.BiLineal)
                        ' The +1 widens the search window by one node past the upper index. Only
@@ -952,10 +929,10 @@ Public Class CtrlHecRas
                For rs = 1 To ns - 1
                    If rs < ns Then
                        Dim pmin As System.Drawing.Point
-                       Dim pmin1 As New PointType
-                       Dim pmin2 As New PointType
-                       G.Rio(r).Reach(rr).RS(rs).RS_Polygono.GetBounds(pmin1, pmin2)
-                       Dim mDLpoly As New BoundingBox(pmin2.x, pmin1.x, pmin2.y, pmin1.y)
+                       Dim pmaxPol As New PointType
+                       Dim pminPol As New PointType
+                       G.Rio(r).Reach(rr).RS(rs).RS_Polygono.GetBounds(pmaxPol, pminPol)
+                       Dim mDLpoly As New BoundingBox(pminPol.x, pmaxPol.x, pminPol.y, pmaxPol.y)
                        pmin = Malla.SacaIndices(New PointType(mDLpoly.Xmin, mDLpoly.Ymin), TipoInterpolacion.BiLineal)
                        Dim psup As System.Drawing.Point = Malla.SacaIndices(New PointType(mDLpoly.Xmax, mDLpoly.Ymax), TipoInterpolacion.BiLineal)
                        For j = pmin.Y To psup.Y + 1
@@ -979,7 +956,6 @@ Public Class CtrlHecRas
    ''' </summary>
    Private Sub CalculaLimites()
        If mvarInicializada = False Then Exit Sub
-       Dim ykop As Double
        Dim X, Y, xmx, ymx As Double
        X = 10 ^ 20
        Y = 10 ^ 20
@@ -1056,7 +1032,6 @@ Public Class CtrlHecRas
    Private Function ArmaEscenario2(NameScen As String, Frecuencia As Double, GridTirante As ModGRN, GridVelMedia As ModGRN, CoefVar As Single) As EscenarioNormal
        Dim Escenario As EscenarioNormal
        Dim HGTirante As GridHeader = GridTirante.MyGridHeader
-       Dim Vg As VariableAleatoria
        Dim HGVelMedia As GridHeader = GridVelMedia.MyGridHeader
        Escenario = New EscenarioNormal(2, 2, Frecuencia, NameScen)
 
@@ -1065,7 +1040,6 @@ Public Class CtrlHecRas
        Escenario.mvarGrids(2, 1) = New ModGRN(TipoVariable.Float_4, HGVelMedia)                     'Alturas medias
        Escenario.mvarGrids(2, 2) = New ModGRN(TipoVariable.Float_4, HGVelMedia)                     'Desviación estándar
 
-       Vg.Tipo = TipoDistribucion.Lognormal
        For Y = 1 To GridTirante.Ny
            For X = 1 To GridTirante.Nx
                Dim tirante As Double = GridTirante.GetZ(X, Y)
@@ -1084,13 +1058,11 @@ Public Class CtrlHecRas
    Private Function ArmaEscenario1(NameScen As String, Frecuencia As Double, Grid As ModGRN, CoefVar As Single) As EscenarioNormal
        Dim Escenario As EscenarioNormal
        Dim HGTirante As GridHeader = Grid.MyGridHeader
-       Dim Vg As VariableAleatoria
        Escenario = New EscenarioNormal(1, 2, Frecuencia, NameScen)
 
        Escenario.mvarGrids(1, 1) = New ModGRN(TipoVariable.Float_4, HGTirante)                     'Alturas medias
        Escenario.mvarGrids(1, 2) = New ModGRN(TipoVariable.Float_4, HGTirante)                     'Desviación estándar
 
-       Vg.Tipo = TipoDistribucion.Lognormal
        For Y = 1 To Grid.Ny
            For X = 1 To Grid.Nx
                Dim tirante As Double = Grid.GetZ(X, Y)
@@ -1289,39 +1261,39 @@ Public Class CtrlHecRas
    ''' "x,y,z" line per point, in UTM.
    ''' </summary>
    Private Sub ImprimeSeccionesUTM(NomArch As String)
-       Dim Lector As New StreamWriter(NomArch, False)
+       Dim Escritor As New StreamWriter(NomArch, False)
 
        For Rios = 1 To UBound(mvarGeometria.Rio)
            For ReaC = 1 To UBound(mvarGeometria.Rio(Rios).Reach)
-               Lector.WriteLine(UBound(mvarGeometria.Rio(Rios).Reach(ReaC).RS).ToString)
+               Escritor.WriteLine(UBound(mvarGeometria.Rio(Rios).Reach(ReaC).RS).ToString)
                For Secc = 1 To UBound(mvarGeometria.Rio(Rios).Reach(ReaC).RS)
-                   Lector.WriteLine(UBound(mvarGeometria.Rio(Rios).Reach(ReaC).RS(Secc).XS_pt))
+                   Escritor.WriteLine(UBound(mvarGeometria.Rio(Rios).Reach(ReaC).RS(Secc).XS_pt))
                    For Pun = 1 To UBound(mvarGeometria.Rio(Rios).Reach(ReaC).RS(Secc).XS_pt)
-                       Lector.WriteLine(mvarGeometria.Rio(Rios).Reach(ReaC).RS(Secc).XS_pt(Pun).x.ToString & "," & mvarGeometria.Rio(Rios).Reach(ReaC).RS(Secc).XS_pt(Pun).y.ToString & "," & mvarGeometria.Rio(Rios).Reach(ReaC).RS(Secc).XS_pt(Pun).Z.ToString)
+                       Escritor.WriteLine(mvarGeometria.Rio(Rios).Reach(ReaC).RS(Secc).XS_pt(Pun).x.ToString & "," & mvarGeometria.Rio(Rios).Reach(ReaC).RS(Secc).XS_pt(Pun).y.ToString & "," & mvarGeometria.Rio(Rios).Reach(ReaC).RS(Secc).XS_pt(Pun).Z.ToString)
                    Next
                Next
            Next
        Next
-       Lector.Close()
+       Escritor.Close()
    End Sub
    ''' <summary>
    ''' Same layout as ImprimeSeccionesUTM, with each point converted to longitude and latitude.
    ''' </summary>
    Private Sub ImprimeSecciones(NomArch As String)
-       Dim Lector As New StreamWriter(NomArch, False)
+       Dim Escritor As New StreamWriter(NomArch, False)
        Dim Punto As New PointType
        For Rios = 1 To UBound(mvarGeometria.Rio)
            For ReaC = 1 To UBound(mvarGeometria.Rio(Rios).Reach)
-               Lector.WriteLine(UBound(mvarGeometria.Rio(Rios).Reach(ReaC).RS).ToString)
+               Escritor.WriteLine(UBound(mvarGeometria.Rio(Rios).Reach(ReaC).RS).ToString)
                For Secc = 1 To UBound(mvarGeometria.Rio(Rios).Reach(ReaC).RS)
-                   Lector.WriteLine(UBound(mvarGeometria.Rio(Rios).Reach(ReaC).RS(Secc).XS_pt))
+                   Escritor.WriteLine(UBound(mvarGeometria.Rio(Rios).Reach(ReaC).RS(Secc).XS_pt))
                    For Pun = 1 To UBound(mvarGeometria.Rio(Rios).Reach(ReaC).RS(Secc).XS_pt)
                        Punto = TransformaUTM(mvarGeometria.Rio(Rios).Reach(ReaC).RS(Secc).XS_pt(Pun))
-                       Lector.WriteLine(Punto.x.ToString & "," & Punto.y.ToString & "," & Punto.z.ToString)
+                       Escritor.WriteLine(Punto.x.ToString & "," & Punto.y.ToString & "," & Punto.z.ToString)
                    Next
                Next
            Next
        Next
-       Lector.Close()
+       Escritor.Close()
    End Sub
 End Class
