@@ -508,9 +508,7 @@ Imports Crisis.Math.LinAlg
     Public Sub PonSentido(ByVal Sentido As TipoSentido)
         Dim k, Nver, j, m As Integer
         Dim Area As Double, area0 As Double
-        Dim aux As Double
         Nver = Me.Nver
-        aux = Me.Area
         Area = 0.0
         For k = 1 To Nver
             m = k + 1
@@ -798,7 +796,6 @@ Imports Crisis.Math.LinAlg
                     C.z = xy(2, ixy3(3, k))
                     C.x = xy(3, ixy3(3, k))
             End Select
-            tri(k) = New Triangulo
             tri(k) = Triangulo.LlenaConVertices(A, B, C)
         Next k
         Return tri
