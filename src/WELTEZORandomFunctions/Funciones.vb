@@ -22,8 +22,7 @@ Public Module Funciones
     End Function
 
     Public Function FNorInv(ByVal P As Double) As Double
-        Dim Num As Double, Salida As Double, Aux As Double
-        Aux = 1 - P
+        Dim Num As Double, Salida As Double
 
         ' Num is the smaller tail, so the approximation always works on the lower half. The sign
         ' is restored at the end, and P = 0.5 gives about 0.
@@ -227,7 +226,6 @@ Public Module Funciones
         Dim a As Double, B As Double
         Dim Z As Double, M1 As Double, M2 As Double, M3 As Double
 
-        Dim R(0) As VariableAleatoria
         Dim Sdv2 As Double
         Dim C() As ProbabilityConcentration
 
@@ -337,7 +335,7 @@ Public Module Funciones
 
     Private Function GamSer(ByVal a As Double, ByVal x As Double) As Double
 
-        Dim ITMAX As Integer, EPS As Double, FPMIN As Double
+        Dim ITMAX As Integer, EPS As Double
         Dim doAn As Double, Ap As Double, D2 As Double, GLN As Double
 
         Select Case x < 0
@@ -352,7 +350,6 @@ Public Module Funciones
 
         ITMAX = 100
         EPS = 0.0000003
-        FPMIN = 1.0E-30
 
         GLN = GAMMLN(a)
         Ap = a

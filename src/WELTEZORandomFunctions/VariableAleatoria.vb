@@ -167,7 +167,6 @@ Public Structure VariableAleatoria
     ''' </summary>
     Public Function SacaDosConcentraciones() As ProbabilityConcentration()
         Dim Resultado As ProbabilityConcentration()
-        Dim img(0) As VariableAleatoria
         Dim M1 As Double
         Dim M2 As Double
         Dim M3 As Double
@@ -201,7 +200,7 @@ Public Structure VariableAleatoria
                 End If
                 'USA MOMENTOS DE LA VARIABLE NORMAL ASOCIADA
                 mualnx = Central
-                siglnx = CDbl(Dispersion ^ 2)
+                siglnx = Dispersion ^ 2
 
                 ' For a log-normal with median m and log-sd s, E[X^k]=m^k·exp(k²s²/2), giving the
                 ' factors 1/2, 2 and 4.5.
@@ -322,10 +321,7 @@ Public Structure VariableAleatoria
     Shared Function FNorInv(ByVal P As Double) As Double
         Dim s As Double
         Dim t As Double
-        Dim Q As Double
 
-
-        Q = 1 - P
         If P <= 0.5 Then
             s = P
         Else
@@ -346,14 +342,12 @@ Public Structure VariableAleatoria
     ''' flipped for non-negative Arg, so Arg = 0 gives 0.5. Arg is only read.
     ''' </summary>
     Shared Function FNorAc(ByRef Arg As Double) As Double
-        Dim X As Double
         Dim U As Double
         Dim U2 As Double
         Dim U3 As Double
 
 
-        X = 1 / (1 + 0.2316419 * Math.Abs(Arg))
-        U = X
+        U = 1 / (1 + 0.2316419 * Math.Abs(Arg))
         U2 = U * U
         U3 = U2 * U
         FNorAc = U * 0.31938153 + U2 * (-0.356563782) + U3 * 1.781477937 + _
@@ -374,13 +368,9 @@ Public Structure VariableAleatoria
     Shared Function BetaAcumulada(ByVal a As Double, ByVal b As Double, ByVal x As Double) As Double
         Dim bt As Double
 
-        Dim U As Double
-
-
-        U = x
-        If U >= 1 Then
+        If x >= 1 Then
             BetaAcumulada = 1
-        ElseIf U <= 0 Then
+        ElseIf x <= 0 Then
             BetaAcumulada = 0
         Else
             bt = Math.Exp(GAMMLN(a + b) - GAMMLN(a) - GAMMLN(b) + a * Log(x) + b * Log(1 - x))
@@ -506,7 +496,6 @@ Public Structure VariableAleatoria
     ''' </summary>
     Shared Function DistribucionInversaGeneral(ByVal randomVar As IRandom, ByVal prob As Double) As Double
         Const DeltaX As Double = 0.5   'Distancia entre puntos inicial
-        Dim MinimoProbReferencia As Double
         Dim FMaximo As Double
         Const Epsilon As Double = 0.0001
         Dim ExtremoIzquierdo As Double
@@ -529,8 +518,6 @@ Public Structure VariableAleatoria
         ElseIf prob <= 0 Then
             Return randomVar.Xmin
         End If
-
-        MinimoProbReferencia = 0.5
 
         Parametrodispersion = randomVar.DesviacionEstandar
         ParametroCentral = randomVar.Media
@@ -593,7 +580,6 @@ Public Structure VariableAleatoria
     Private Shared Function GamSer(ByVal a As Double, ByVal x As Double) As Double
         Dim ITMAX As Integer
         Dim EPS As Double
-        Dim FPMin As Double
 
         Dim Gln As Double
         Dim Ap As Double
@@ -603,7 +589,6 @@ Public Structure VariableAleatoria
 
         ITMAX = 100
         EPS = 0.0000003
-        FPMin = 0.000000000000000000000000000001
 
         If x < 0 Then
             GamSer = 0
