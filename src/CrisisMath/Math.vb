@@ -147,7 +147,6 @@ Public Module Math
         Dim A1 As Double
         Dim B1 As Double
         Dim C1 As Double
-        Dim D1 As Double
         Dim R As Double
         Dim DISC As Double
         Dim ERR As Double

@@ -313,7 +313,6 @@ Public Class AMENormal
         Esc.Write(mvarFS)
         mvarNumScenarios += 1
         Dim gh As New GridHeader
-        Dim bb As New BoundingBox
         For i = 1 To Esc.NumIntensities
             For j = 1 To Esc.NumMoments
                 gh.IgualaGridHeaderCon(Esc.mvarGrids(i, j).MyGridHeader)
@@ -437,7 +436,7 @@ Public Class AMENormal
                 Next
             Next
             ' Progress from 0 to 100, raised once per scenario.
-            RaiseEvent TerminoEscenarioAmenaza(CDbl(scenario) / CDbl(NumScenarios) * 100.0)
+            RaiseEvent TerminoEscenarioAmenaza(scenario / NumScenarios * 100.0)
 
         Next scenario
 
@@ -583,7 +582,7 @@ Public Class AMENormal
             ' fit the combined extent.
             Nx = CShort(Math.Max(Nx, gh.Nx))
             Ny = CShort(Math.Max(Ny, gh.Ny))
-            RaiseEvent TerminoEscenarioAmenaza(CDbl(i) / CDbl(NumScenarios) * 100.0)
+            RaiseEvent TerminoEscenarioAmenaza(i / NumScenarios * 100.0)
         Next
         ReadScenario(cs)
 
@@ -653,7 +652,7 @@ Public Class AMENormal
         ReDim Grid(gh.Nx, gh.Ny)
         For i = 1 To gh.Nx
             For j = 1 To gh.Ny
-                Grid(i, j) = CDbl(mvarScenario.mvarGrids(numIntensity, numMoment).GetZ(i, j))
+                Grid(i, j) = mvarScenario.mvarGrids(numIntensity, numMoment).GetZ(i, j)
             Next
         Next
     End Sub
@@ -687,8 +686,8 @@ Public Class AMENormal
         ' Assumes every grid in the scenario has the dimensions of the first one. The Long
         ' conversion keeps Nx * Ny out of Integer range, e.g. 200 x 150 cells of a 4-byte type is
         ' 120000 bytes, plus the header.
-        Dim lenghtgrn7 As Long = ModGRN.HeaderLength + gh.Nx * CType(gh.Ny, Long) * Enumeraciones.TamañoEnBytes(mvarVariableType)
-        Return longitud + NumIntensities * NumMoments * lenghtgrn7
+        Dim longitudGrid As Long = ModGRN.HeaderLength + gh.Nx * CType(gh.Ny, Long) * Enumeraciones.TamañoEnBytes(mvarVariableType)
+        Return longitud + NumIntensities * NumMoments * longitudGrid
     End Function
 
 
@@ -728,7 +727,7 @@ Public Class AMENormal
             ReDim mvarNombreEscenarios(0 To mvarNumScenarios)
             Dim longitudEscenario As Long
 
-            mvarPointers(1) = CType(mvarFS.Position + 1, Long)
+            mvarPointers(1) = mvarFS.Position + 1
             For Pos = 1 To mvarNumScenarios
                 ' Only the name, frequency and first grid header of each scenario are read here.
                 ' The grids are skipped by computed length.
