@@ -2,7 +2,6 @@ Option Strict On
 Option Explicit On
 
 Imports System.Drawing
-Imports Crisis.Math.LinAlg
 
 <Serializable(), CLSCompliant(True)> Partial Public Class Poligono
     Private mvarNombrePol As String

@@ -18,11 +18,3 @@
         End Get
     End Property
 End Class
-
-''' <summary>
-''' The orientation Poligono.PonSentido gives an outline.
-''' </summary>
-Public Enum TipoSentido
-    Horario = -1
-    Antihorario = 1
-End Enum

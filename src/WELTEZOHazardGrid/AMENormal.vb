@@ -10,7 +10,6 @@ Imports Crisis
 Imports Crisis.Attenuation.Attenuation
 Imports Crisis.GeneralFunctions
 Imports WELTEZO.FileTypes
-Imports WELTEZO.FileTypes.ManejadorGRN
 Imports WELTEZO.FileTypes.Enumeraciones
 Imports WELTEZO.RandomFunctions
 Imports WELTEZO.SiteEffects
